@@ -1,6 +1,9 @@
 Imports System.Runtime.CompilerServices
 Imports HYSYS
 
+' Mono's CreateObject loads the output folder's assemblies, which fails when tests run it at once; the clipboard is shared too.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Adds the extension to a case the way the host does, and reads its variables.</summary>
 Module Host
 
