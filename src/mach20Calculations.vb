@@ -163,25 +163,25 @@ Partial Public Class mach20
 
         Dim Pipe As PipeSegment
         Dim Dias() As Double
+        Dim PipeEnd As String
 
         Regime = 1
         Reason = ""
 
         For Each Pipe In hyContainer.Flowsheet("pipeseg")
-            Dias = Pipe.InnerDiametersValue
             If Pipe.FeedStream Is Stream Or Pipe.ProductStream Is Stream Then
+                Dias = Pipe.InnerDiametersValue
                 If UBound(Dias) >= 0 Then
                     If Pipe.FeedStream Is Stream Then
                         InnerDia = Dias(0)
-                        Reason = "Pipe segment " & Pipe.name & " (inlet)"
+                        PipeEnd = "inlet"
                     Else
                         InnerDia = Dias(UBound(Dias))
-                        Reason = "Pipe segment " & Pipe.name & " (outlet)"
+                        PipeEnd = "outlet"
                     End If
                     If InnerDia <> CONEMPTY Then
                         Regime = 0
-                    Else
-                        Reason = ""
+                        Reason = "Pipe segment " & Pipe.name & " (" & PipeEnd & ")"
                     End If
                 End If
                 Exit For
