@@ -405,12 +405,12 @@ Trap:
         ' A selection whose pipe was deleted or renamed is reset, and the solver is triggered so
         ' results for the old pipe are replaced.
         If PipeSegFound = False Then
-            hySelectedPipe.Value = False
+            hySelectedPipe.Value = ""
             hyContainer.TriggerSolver()
         End If
 
         If PipeProfSegFound = False Then
-            hyProfileSelectedPipe.Value = False
+            hyProfileSelectedPipe.Value = ""
             hyContainer.TriggerSolver()
         End If
 
@@ -861,7 +861,7 @@ Trap:
 
         ' Create array to put messages into  : Could also use CopyArray to make the code in this procedure a little more tight - see alternative.
 
-        Dim NextPos, LastPos, ArrayID As Short, OutputText() As String
+        Dim NextPos, LastPos, ArrayID As Integer, OutputText() As String
         NextPos = 0
         LastPos = 0
         ArrayID = -1

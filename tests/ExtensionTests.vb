@@ -51,12 +51,14 @@ Public Class ExtensionTests
         Dim Container = AddExtension(Case1)
         Container.SetVariable("Page", 2)
         Container.SetVariable("SelectedPipe", "P2")
+        Container.SetVariable("ProfileSelectedPipe", "P2")
         Assert.Empty(Container.Descriptions())
 
         Case1.PipeSegments.RemoveAt(1)
         Container.SetVariable("RefreshCalcs")
         Assert.Equal({"P1"}, Container.Var("PipesList").Values)
-        Assert.NotEqual("P2", Container.Var("SelectedPipe").Value)
+        Assert.Equal("", Container.Var("SelectedPipe").Value)
+        Assert.Equal("", Container.Var("ProfileSelectedPipe").Value)
         Assert.Equal({"Pipe Segment Required "}, Container.Descriptions())
     End Sub
 

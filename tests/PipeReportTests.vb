@@ -14,7 +14,8 @@ Public Class PipeReportTests
 
     <Fact>
     Sub ReportForOnePipeOrAllInSIOrImperialUnits()
-        Dim Container = Report(NewCase(), "P1")
+        Dim Case1 = NewCase()
+        Dim Container = Report(Case1, "P1")
         Assert.Equal({"Name:  P1", "Feed Stream:  Feed", "Vol Flow (m3/s):  0.500", "Speed of sound (m/s):  347.190",
                       "Seg. No.   Inner Dia. (mm)   Mean Vel. (m/s)   Mach No.", New String("-"c, 55),
                       "0          100.00            63.66             0.18336",
@@ -31,6 +32,12 @@ Public Class PipeReportTests
         Lines = Container.Var("PipeSegOutputTextArray").Values
         Assert.Equal({"Name:  P1", "Name:  P2"}, Lines.Where(Function(Line) Line.StartsWith("Name:")))
         Assert.Equal("0          5.91              111.39             0.09779", Lines(Lines.Length - 3))
+        Assert.Empty(Container.Descriptions())
+
+        ' A report longer than 32767 characters is still split into lines.
+        Case1.PipeSegments(1).InnerDiametersValue = Enumerable.Repeat(0.15, 700).ToArray()
+        Container.SetVariable("RefreshCalcs")
+        Assert.Equal(String.Join(vbCrLf, CType(Container.Var("PipeSegOutputTextArray").Values, String())), Container.Var("PipeSegOutputText").Value)
         Assert.Empty(Container.Descriptions())
     End Sub
 
