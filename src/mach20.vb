@@ -902,7 +902,7 @@ Trap:
     ''' </summary>
     Private Sub Copy2ClipboardAsSpreadSheet(ByRef TextVar As InternalTextVariable)
         Dim Str2Copy As String = TextVar.Value
-        Dim CheckPos As Short
+        Dim CheckPos As Integer
 
         If Str2Copy = "" Then
             My.Computer.Clipboard.Clear()

@@ -34,10 +34,12 @@ Public Class PipeReportTests
         Assert.Equal("0          5.91              111.39             0.09779", Lines(Lines.Length - 3))
         Assert.Empty(Container.Descriptions())
 
-        ' A report longer than 32767 characters is still split into lines.
-        Case1.PipeSegments(1).InnerDiametersValue = Enumerable.Repeat(0.15, 700).ToArray()
+        ' A report longer than 32767 characters, even with tabs, is still split into lines and copied.
+        Case1.PipeSegments(1).InnerDiametersValue = Enumerable.Repeat(0.15, 1500).ToArray()
         Container.SetVariable("RefreshCalcs")
         Assert.Equal(String.Join(vbCrLf, CType(Container.Var("PipeSegOutputTextArray").Values, String())), Container.Var("PipeSegOutputText").Value)
+        Container.SetVariable("CopyInSpreadsheetFormatPipeSeg")
+        Assert.Equal(Regex.Replace(Container.Var("PipeSegOutputText").Value, " {2,}", vbTab), Clipboard.GetText())
         Assert.Empty(Container.Descriptions())
     End Sub
 
