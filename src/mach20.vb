@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports HYSYS
-Imports UnitOpExtn.mach20.PipeSegRecordMainType
 
 <System.Runtime.InteropServices.ProgId("UnitOpExtn.mach20"), System.Runtime.InteropServices.Guid("28D7CA04-0FB6-42BC-A073-66FEFAE39F69")> Partial Public Class mach20
 
@@ -370,7 +369,7 @@ Trap:
     Private Sub GetPipesOnFS()
 
         Dim PS As PipeSegment
-        Dim PipeSegsID, NoPipes As Short
+        Dim NoPipes As Short
         Dim PipeSegList() As String
         Dim PipeSegFound, PipeProfSegFound As Boolean
         Dim hyCurrentPipe, hyCurrentProfilePipe As String
@@ -420,7 +419,7 @@ Trap:
 
         Dim CurrentPipe As PipeSegment
 
-        Dim PipeSegRecord() As PipeSegRecordMainType, NoSegments, StreamID As Short
+        Dim PipeSegRecord() As PipeSegRecordMainType, NoSegments As Short
         Dim SelectedPipe As PipeSegment
 
         Dim iError As Short
@@ -475,7 +474,6 @@ Trap:
         Dim MixStreamMD, MixStreamSpeedSnd, CalcStreamInnerDia, Area, VolFlow As Double
         Dim Reason As String
         Dim CalculateOK As Boolean
-        Dim MachNo As Double
 
         Dim iError As Short
         For iError = LBound(Errors) To UBound(Errors)
@@ -749,7 +747,7 @@ Trap:
     Private Sub OutputResultstoTextbox(ByRef PipeSegRecord() As PipeSegRecordMainType, ByVal NoSegments As Short, ByRef OutputTextVar As InternalTextVariable, ByRef OutputTextArray As InternalTextFlexVariable)
 
         Dim TextOutput, SegTextOutput As String, Segments, PipeSeg As Short
-        Dim UnitChange As Double, LenUnit, VelocityUnit, VolFlowUnit As String
+        Dim LenUnit, VelocityUnit, VolFlowUnit As String
         Dim LenUnitConv, VelocityConv, VolFlowConv As Double
 
         TextOutput = String.Empty
