@@ -434,7 +434,7 @@ Trap:
         SelectedPipe = Nothing
         ' The selector value 0 means one pipe; every other value runs all pipe segments on the
         ' flowsheet.
-        If hySingleOrAllPipesSelector.Value = "0" Then 'single pipe calcs
+        If hySingleOrAllPipesSelector.Value = 0 Then 'single pipe calcs
 
             If hySelectedPipe.Value <> "" Then
                 For Each CurrentPipe In hyContainer.Flowsheet("pipeseg")
@@ -765,14 +765,14 @@ Trap:
             ' 0 selects SI output with diameters in mm; 1 selects imperial output with diameters
             ' in inches. Example: a 0.1 m bore prints as 100.00 mm or 3.94 in. The flow factor
             ' 3.2808^3 is about 35.31 ft3 per m3.
-            If hyPipeOutputUnits.Value = "0" Then   'm
+            If hyPipeOutputUnits.Value = 0 Then   'm
                 LenUnit = "mm"
                 LenUnitConv = 1000
                 VelocityUnit = "m/s"
                 VelocityConv = 1
                 VolFlowUnit = "m3/s"
                 VolFlowConv = 1
-            ElseIf hyPipeOutputUnits.Value = "1" Then   'imperial
+            ElseIf hyPipeOutputUnits.Value = 1 Then   'imperial
                 LenUnit = "in"
                 LenUnitConv = 39.37007874015748 'ft * 12
                 VelocityUnit = "ft/s"
