@@ -569,9 +569,9 @@ Trap:
         'returns 1 if calc not possible
         'returns 2 if flash not been done.
 
-        Dim VapPhase As HYSYS.FluidPhase = Nothing
+        Dim Phase As HYSYS.FluidPhase = Nothing
         Dim TPhase As HYSYS.FluidPhase
-        Dim Compressibilty As Double, Temperature As Double, SpecificHeatRatio As Double, MolWeight As Double
+        Dim Compressibility As Double, Temperature As Double, MolarCv As Double, MolWeight As Double
 
         If hyFluid.FlashStatus = FlashStatus_enum.fsFlashNeeded Then
             ReturnVal = 2
@@ -579,56 +579,55 @@ Trap:
         End If
 
         ' A vapour fraction within 0.0001 of 0 counts as liquid, and within 0.0001 of 1 counts as
-        ' gas. Anything between is two-phase. In the liquid case, VapPhase holds the first liquid
+        ' gas. Anything between is two-phase. In the liquid case, Phase holds the first liquid
         ' phase found, and its properties are used below.
         If Math.Abs(hyFluid.VapourFractionValue - 0) < 0.0001 Then 'Liquid
             For Each TPhase In hyFluid.FluidPhases
                 If TPhase.PhaseType = PhaseType_enum.ptLiquidPhase Or TPhase.PhaseType = PhaseType_enum.ptLiquid2Phase Then
-                    VapPhase = TPhase
+                    Phase = TPhase
                     Exit For
                 End If
             Next TPhase
         ElseIf Math.Abs(hyFluid.VapourFractionValue - 1) < 0.0001 Then 'Gas
-            VapPhase = hyFluid.VapourPhase
+            Phase = hyFluid.VapourPhase
         Else
             ReturnVal = 1
             Exit Sub
         End If
 
-        If VapPhase.ActualVolumeFlow.IsKnown Then
-            VolFlow = VapPhase.ActualVolumeFlow.GetValue("m3/s")
+        If Phase.ActualVolumeFlow.IsKnown Then
+            VolFlow = Phase.ActualVolumeFlow.GetValue("m3/s")
         Else
             ReturnVal = 2
             Exit Sub
         End If
 
-        If VapPhase.Compressibility.IsKnown Then
-            Compressibilty = VapPhase.CompressibilityValue
+        If Phase.Compressibility.IsKnown Then
+            Compressibility = Phase.CompressibilityValue
         Else
             ReturnVal = 2
             Exit Sub
         End If
 
-        If VapPhase.Temperature.IsKnown Then
-            Temperature = VapPhase.Temperature.GetValue("K")
+        If Phase.Temperature.IsKnown Then
+            Temperature = Phase.Temperature.GetValue("K")
         Else
             ReturnVal = 2
             Exit Sub
         End If
 
-        If VapPhase.MolarHeatCapacity.IsKnown And VapPhase.CpCv.IsKnown Then
-            ' Molar Cp divided by the Cp/Cv ratio equals molar Cv, so SpecificHeatRatio actually
-            ' holds Cv.
-            SpecificHeatRatio = VapPhase.MolarHeatCapacityValue / VapPhase.CpCvValue
+        If Phase.MolarHeatCapacity.IsKnown And Phase.CpCv.IsKnown Then
+            ' Molar Cp divided by the Cp/Cv ratio gives molar Cv.
+            MolarCv = Phase.MolarHeatCapacityValue / Phase.CpCvValue
         Else
             ReturnVal = 2
             Exit Sub
         End If
 
-        If VapPhase.MolecularWeight.IsKnown Then
+        If Phase.MolecularWeight.IsKnown Then
             ' Molecular weight in kg/kmol divided by 1000 gives kg/mol. This matches R in J/(mol
             ' K), so the speed comes out in m/s.
-            MolWeight = VapPhase.MolecularWeightValue / 1000
+            MolWeight = Phase.MolecularWeightValue / 1000
         Else
             ReturnVal = 2
             Exit Sub
@@ -637,10 +636,10 @@ Trap:
         ' Computes sqrt(Z R T / M * (1 + Z R / Cv)). Example for air: Z = 1, T = 300 K, M = 0.029
         ' kg/mol, Cv = 20.8. Then Z R T / M = 86011, 1 + R / Cv = 1.400, and the speed is about
         ' 347 m/s.
-        SpeedSnd = Math.Sqrt((Compressibilty * R * Temperature) / (MolWeight) * (1 + Compressibilty * R / SpecificHeatRatio))
+        SpeedSnd = Math.Sqrt((Compressibility * R * Temperature) / (MolWeight) * (1 + Compressibility * R / MolarCv))
         ReturnVal = 0
 
-        VapPhase = Nothing
+        Phase = Nothing
         TPhase = Nothing
     End Sub
 
