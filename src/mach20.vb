@@ -471,7 +471,7 @@ Trap:
     Private Sub CalculateMachNoforStream()
 
         Dim Regime As Short
-        Dim MixStreamMD, MixStreamSpeedSnd, CalcStreamInnerDia, Area, VolFlow As Double
+        Dim MixStreamMeanVel, MixStreamSpeedSnd, CalcStreamInnerDia, Area, VolFlow As Double
         Dim Reason As String
         Dim CalculateOK As Boolean
 
@@ -545,9 +545,9 @@ Trap:
                     ' velocity of 63.7 m/s. Mach = velocity / speed of sound, e.g. 63.7 / 347 =
                     ' 0.18.
                     Area = PI * CalcStreamInnerDia ^ 2 / 4
-                    MixStreamMD = VolFlow / Area
-                    hyCalcStreamMeanVel.SetValue(MixStreamMD, "m/s")
-                    hyCalcStreamMachNo.SetValue(MixStreamMD / MixStreamSpeedSnd)
+                    MixStreamMeanVel = VolFlow / Area
+                    hyCalcStreamMeanVel.SetValue(MixStreamMeanVel, "m/s")
+                    hyCalcStreamMachNo.SetValue(MixStreamMeanVel / MixStreamSpeedSnd)
                     Errors(4).Current = False
                     Errors(9).Current = False 'No ignore
                 Case 1 'two phase
@@ -920,7 +920,7 @@ Trap:
     End Sub
 
     Public Sub StatusQuery(ByRef hyStatus As HYSYS.ObjectStatus)
-        Dim ID As Short, AutoSolver As Boolean
+        Dim ID As Short, ConditionReported As Boolean
 
         ' The ignored state is refreshed on every query, so the "Ignored" condition follows the
         ' host setting.
@@ -930,21 +930,21 @@ Trap:
             Errors(9).Current = False
         End If
 
-        AutoSolver = False
+        ConditionReported = False
 
 
         For ID = LBound(Errors) To UBound(Errors)
             With Errors(ID)
                 If .Current = True Then
                     hyStatus.AddStatusCondition(.Level, .ID, .Description)
-                    AutoSolver = True
+                    ConditionReported = True
                 End If
             End With
         Next ID
 
         ' While any condition is reported, the single-stream results are erased so stale values
         ' are not shown.
-        If AutoSolver = True Then
+        If ConditionReported = True Then
             hyCalcStreamSpeedSnd.Erase()
             hyCalcStreamMeanVel.Erase()
             hyCalcStreamMachNo.Erase()
