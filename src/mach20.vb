@@ -372,10 +372,10 @@ Trap:
         Dim NoPipes As Short
         Dim PipeSegList() As String
         Dim PipeSegFound, PipeProfSegFound As Boolean
-        Dim hyCurrentPipe, hyCurrentProfilePipe As String
+        Dim CurrentPipeName, CurrentProfilePipeName As String
 
-        hyCurrentPipe = hySelectedPipe.Value
-        hyCurrentProfilePipe = hyProfileSelectedPipe.Value
+        CurrentPipeName = hySelectedPipe.Value
+        CurrentProfilePipeName = hyProfileSelectedPipe.Value
 
         ' Starts at -1 so the first pipe lands at index 0; NoPipes stays -1 when the flowsheet has
         ' no pipe segments.
@@ -388,8 +388,8 @@ Trap:
             NoPipes = NoPipes + 1
             ReDim Preserve PipeSegList(NoPipes)
             PipeSegList(NoPipes) = PS.name
-            If PipeSegList(NoPipes) = hyCurrentPipe Then PipeSegFound = True
-            If PipeSegList(NoPipes) = hyCurrentProfilePipe Then PipeProfSegFound = True
+            If PipeSegList(NoPipes) = CurrentPipeName Then PipeSegFound = True
+            If PipeSegList(NoPipes) = CurrentProfilePipeName Then PipeProfSegFound = True
         Next PS
 
         If NoPipes <> -1 Then
